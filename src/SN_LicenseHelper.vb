@@ -10,6 +10,8 @@ Imports Xheo.Licensing
 
 #End Region
 
+<Assembly: LicenseHelperAttribute(GetType(SN_LicenseHelper))>
+
 Public Class SN_LicenseHelper
     Inherits LicenseHelper
 
