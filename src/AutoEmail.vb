@@ -9,6 +9,7 @@ Imports System.Web
 
 <LicenseProvider(GetType(Xheo.Licensing.ExtendedLicenseProvider)), _
 DefaultProperty("HTMLFormat"), _
+Designer(GetType(AE_DClass)), _
 System.Drawing.ToolboxBitmap(GetType(AE_DClass), "AutoEmail.bmp"), _
 ToolboxData("<{0}:AutoEmail runat=server></{0}:AutoEmail>")> _
 Public Class AutoEmail
@@ -1128,7 +1129,7 @@ Public Class AutoEmail
 
 
                 If InStr(strFormControls, objCurrentChild.GetType().ToString()) Or InStr(strFormControls2, objCurrentChild.GetType().ToString()) Then
-                    If Trim(objCurrentChild.ID.ToString) <> "0" Then
+                    If Not TypeOf objParentControl Is CheckBoxList Then
                         If blnUseFieldIgnoreArray Then
                             If Array.BinarySearch(_m_FieldIgnoreArray, LCase(Trim(objCurrentChild.ID.ToString))) < 0 Then
                                 _ToList &= objCurrentChild.ID.ToString & "~"
