@@ -21,7 +21,7 @@ Public Class ControlTests
     <Fact>
     Public Sub SerialNumberComesFromTheCacheInsideARequest()
         Assert.Equal("", New SN_LicenseHelper().GetSerialNumber(Nothing))
-        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        AppDomain.CurrentDomain.SetData(".appVPath", "/") ' Mono's cache reads the application's settings
         HttpContext.Current = New HttpContext(New HttpRequest("", "http://localhost/", ""), New HttpResponse(TextWriter.Null))
         Try
             HttpRuntime.Cache.Insert("AE_SerialNumber", " SN-1 ")
