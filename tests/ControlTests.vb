@@ -20,6 +20,8 @@ Public Class ControlTests
 
     <Fact>
     Public Sub SerialNumberComesFromTheCacheInsideARequest()
+        Assert.Equal(GetType(SN_LicenseHelper), CType(Attribute.GetCustomAttribute(GetType(SN_LicenseHelper).Assembly,
+            GetType(Xheo.Licensing.LicenseHelperAttribute)), Xheo.Licensing.LicenseHelperAttribute).HelperType)
         Assert.Equal("", New SN_LicenseHelper().GetSerialNumber(Nothing))
         AppDomain.CurrentDomain.SetData(".appVPath", "/") ' Mono's cache reads the application's settings
         HttpContext.Current = New HttpContext(New HttpRequest("", "http://localhost/", ""), New HttpResponse(TextWriter.Null))

@@ -47,10 +47,10 @@ Public Class PageTests
     <Fact>
     Public Sub InvalidPageSendsAndWritesNothing()
         Dim id = NewId()
-        Post("Default.aspx", {"Your_Name=", "Email=" & id, "Send=Send"})
+        Post("Default.aspx", {"Your_Name=", "Email=" & id & "@example.org", "Send=Send"})
         Assert.Empty(Mails(id))
         Assert.False(File.Exists(Path.Combine(Site, "App_Data", "form.xml")) AndAlso
-                     LogRows("form.xml").Any(Function(r) r("Email") = id))
+                     LogRows("form.xml").Any(Function(r) r("Email").StartsWith(id)))
     End Sub
 
     <Fact>
