@@ -27,7 +27,7 @@ Public Class AutoEmail
     Dim _Context As HttpContext
 	Dim _IncludeUserIdentity as Boolean = False
     Dim _IgnoreFieldList As String = ""
-    Dim _TempDir As String = "c:\"
+    Dim _TempDir As String = "c:\temp\"
     Dim _MaxAttachmentSize As Integer = 3
     Dim _AR_FromAddr As String = ""
     Dim _AR_TemplateFile As String = ""
@@ -54,6 +54,7 @@ Public Class AutoEmail
     Dim _Server As String = ""
     Dim _RedirectURL As String
     Dim _m_FieldIgnoreArray() As String
+    Shared ReadOnly _XmlFileLock As New Object
 
 
 #End Region
@@ -441,7 +442,7 @@ Public Class AutoEmail
     Private Function BuildControlArray() As Integer
 
         Dim aryFieldList() As String 'Array to store all field names
-        Dim iCount As Integer = 0 ' counter for setting up _ControlArray() array
+        Dim iCount As Integer = 0 ' counter of the fields found
         _ToList = Left(_ToList, Len(_ToList) - 1)
         aryFieldList = _ToList.Split("~")
 
@@ -528,7 +529,7 @@ Public Class AutoEmail
                     ElseIf strControlType = "System.Web.UI.WebControls.DropDownList" Then
                         DDL = CType(objControl, DropDownList)
                         _ControlArray(intLoop, 0) = DDL.ID.ToString
-                        _ControlArray(intLoop, 1) = DDL.SelectedItem.Value.ToString
+                        _ControlArray(intLoop, 1) = DDL.SelectedValue
                         iCount += 1
 
                     ElseIf strControlType = "System.Web.UI.WebControls.RadioButton" Then
@@ -573,11 +574,11 @@ Public Class AutoEmail
         Catch e As Exception
 
         End Try
-        Return iCount
+        Return _ControlArray.GetUpperBound(0) + 1
 
     End Function
 
-    Private Function ReplaceFieldTokens(ByVal strOrigValue As String, ByVal intControlCount As Integer, ByVal blnTrace As Boolean) As String
+    Private Function ReplaceFieldTokens(ByVal strOrigValue As String, ByVal intControlCount As Integer, ByVal blnTrace As Boolean, Optional ByVal blnHtml As Boolean = False) As String
         Dim iCount As Integer
         Dim strSearchString As String = ""
         Dim strReplaceString As String = ""
@@ -587,7 +588,10 @@ Public Class AutoEmail
             For iCount = 0 To intControlCount - 1
                 If Len(Trim(_ControlArray(iCount, 0))) > 0 Then
                     strSearchString = "(<#" & _ControlArray(iCount, 0) & "#>)"
-                    strReplaceString = Trim(_ControlArray(iCount, 1))
+                    strReplaceString = Trim(_ControlArray(iCount, 1)).Replace("$", "$$")
+                    If blnHtml Then
+                        strReplaceString = HttpUtility.HtmlEncode(strReplaceString)
+                    End If
 
                     strNewValue = System.Text.RegularExpressions.Regex.Replace(strNewValue, strSearchString, strReplaceString, RegexOptions.IgnoreCase)
 
@@ -683,7 +687,7 @@ Public Class AutoEmail
         Dim strFile As String = ""
 
         Try
-            Dim strCacheName As String = System.IO.Path.GetFileNameWithoutExtension(strFileName)
+            Dim strCacheName As String = strFileName
 
             If IsNothing(_Context.Cache.Item(strCacheName)) Then
                 Dim fs As New FileStream(strFileName, FileMode.Open, FileAccess.Read)
@@ -711,7 +715,7 @@ Public Class AutoEmail
 
         Try
             lstrNewMessage = ReadTemplateFile(strTemplateFile)
-            lstrNewMessage = ReplaceFieldTokens(lstrNewMessage, intControlCount, False)
+            lstrNewMessage = ReplaceFieldTokens(lstrNewMessage, intControlCount, False, AR_HTMLFormat)
 
         Catch ex As Exception
 
@@ -729,9 +733,9 @@ Public Class AutoEmail
 
         Try
             lstrNewMessage = ReadTemplateFile(strTemplateFile)
-            lstrNewMessage = ReplaceFieldTokens(lstrNewMessage, intControlCount, False)
+            lstrNewMessage = ReplaceFieldTokens(lstrNewMessage, intControlCount, False, True)
 
-            strText = BuildHtmlTable(intControlCount)
+            strText = BuildHtmlTable(intControlCount).Replace("$", "$$")
             If Len(Trim(lstrNewMessage)) > 0 Then
                 lstrNewMessage = System.Text.RegularExpressions.Regex.Replace(lstrNewMessage, "(<#Message_Body#>)", strText, RegexOptions.IgnoreCase)
                 lstrNewMessage = System.Text.RegularExpressions.Regex.Replace(lstrNewMessage, "(&lt;#Message_Body#&gt;)", strText, RegexOptions.IgnoreCase)
@@ -777,7 +781,10 @@ Public Class AutoEmail
         strTempNiceNamesLC = Trim(LCase(NiceNames))
 
         If Trim(strName) <> "" Then
-            iNamePos1 = InStr(strTempNiceNamesLC, strTempFieldNameLC)
+            Dim objMatch As Match = Regex.Match(strTempNiceNamesLC, "(?<!\w)" & Regex.Escape(strTempFieldNameLC) & "\s*\(")
+            If objMatch.Success Then
+                iNamePos1 = objMatch.Index + 1
+            End If
 
             If iNamePos1 > 0 Then
                 iNamePos2 = InStr(iNamePos1, strTempNiceNamesLC, "(")
@@ -935,10 +942,10 @@ Public Class AutoEmail
                             _ControlArray(iCount, 0) & "</strong></td>" & vbCrLf
                         If Len(Trim(strRightCol)) > 0 Then
                             strMessage &= "<td class=""fieldname"" width=""" & strRightCol & """ valign=""" & strRightValign & """>" & _
-                                _ControlArray(iCount, 1) & "</td>" & vbCrLf
+                                HttpUtility.HtmlEncode(_ControlArray(iCount, 1)) & "</td>" & vbCrLf
                         Else
                             strMessage &= "<td class=""fieldval"" valign=""" & strRightValign & """>" & _
-                                _ControlArray(iCount, 1) & "</td>" & vbCrLf
+                                HttpUtility.HtmlEncode(_ControlArray(iCount, 1)) & "</td>" & vbCrLf
                         End If
                         strMessage &= "</tr>" & vbCrLf
 
@@ -1162,9 +1169,10 @@ Public Class AutoEmail
         Dim objFile As HtmlInputFile
         Dim intStart As Integer
         Dim strAttachNames As String = ""
-        Dim strPatternMail As String = "\w+([-+.]\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"
+        Dim strPatternMail As String = "\A\w+([-+.]\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*\z"
         Dim strAttachPaths As String = ""
         Dim strDeleteFile As String = ""
+        Dim strSaveDir As String
         Dim strBody As String = ""
         Dim intPos As Integer
 
@@ -1242,11 +1250,13 @@ Public Class AutoEmail
                                         strFileName = Replace(objFile.PostedFile.FileName, "/", "\")
                                         strFileName = System.IO.Path.GetFileName(strFileName)
                                         If Len(strFileName.Trim("."c, " "c)) > 0 Then
-                                            objFile.PostedFile.SaveAs(TempDir & strFileName)
-                                            objAttachment = New MailAttachment(TempDir & strFileName)
+                                            strSaveDir = TempDir & Guid.NewGuid().ToString("N") & "\"
+                                            System.IO.Directory.CreateDirectory(strSaveDir)
+                                            objFile.PostedFile.SaveAs(strSaveDir & strFileName)
+                                            objAttachment = New MailAttachment(strSaveDir & strFileName)
                                             strAttachNames = strAttachNames & strFileName & ", "
                                             msg.Attachments.Add(objAttachment)
-                                            strAttachPaths = strAttachPaths & TempDir & strFileName & "|"
+                                            strAttachPaths = strAttachPaths & strSaveDir & strFileName & "|"
                                             intAttachCount += 1
                                         End If
                                     End If
@@ -1283,18 +1293,6 @@ Public Class AutoEmail
                         End If
                         SmtpMail.Send(msg)
 
-                        ' Remove the saved attachment files
-                        If intAttachCount > 0 Then
-                            intPos = InStr(strAttachPaths, "|")
-                            intStart = 1
-                            Do While intPos > 0
-                                strDeleteFile = Mid(strAttachPaths, intStart, intPos - intStart)
-                                intStart = intPos + 1
-                                intPos = InStr(intStart, strAttachPaths, "|")
-                                System.IO.File.Delete(strDeleteFile)
-                            Loop
-                        End If
-
                     ElseIf Not XMLOnly Then
                         Throw New Exception("MailServer not specified, email not sent...If you do not want to send email, set XMLOnly = True and specify a path with write access for your XML file.")
                     End If
@@ -1303,12 +1301,25 @@ Public Class AutoEmail
 
         Catch ex As Exception
             Throw New Exception("Email Not Sent: ", Err.GetException())
+        Finally
+            ' Remove the saved attachment files and their folders
+            If intAttachCount > 0 Then
+                intPos = InStr(strAttachPaths, "|")
+                intStart = 1
+                Do While intPos > 0
+                    strDeleteFile = Mid(strAttachPaths, intStart, intPos - intStart)
+                    intStart = intPos + 1
+                    intPos = InStr(intStart, strAttachPaths, "|")
+                    System.IO.File.Delete(strDeleteFile)
+                    System.IO.Directory.Delete(Left(strDeleteFile, InStrRev(strDeleteFile, "\")))
+                Loop
+            End If
         End Try
     End Sub
 
     Private Sub SendAutoResponse()
         Dim msg As MailMessage
-        Dim strPatternMail As String = "\w+([-+.]\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"
+        Dim strPatternMail As String = "\A\w+([-+.]\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*\z"
 
         Try
             msg = New MailMessage
@@ -1586,7 +1597,9 @@ Public Class AutoEmail
                     End If
 
                     If Len(Trim(XMLFileName)) > 0 Then
-                        WriteXmlFile(intNumCtrls)
+                        SyncLock _XmlFileLock
+                            WriteXmlFile(intNumCtrls)
+                        End SyncLock
                     End If
 
                     If Len(_ARBody) > 0 And Len(Trim(_AR_ToAddr)) > 0 Then

@@ -91,15 +91,15 @@ Public Class PageTests
     <Fact>
     Public Sub HtmlMailFillsItsTemplateOrFallsBackToText()
         Dim id = NewId()
-        Post("Html.aspx", {"Your_Name=" & id, "Email=html@example.org", "Send=Send"})
+        Post("Html.aspx", {"Your_Name=" & id & " & Sons", "Email=html@example.org", "Send=Send"})
         Dim html = Mails(id).Single(Function(m) m.Contains("To: <html@example.com>"))
         Assert.Contains("text/html", html)
-        Assert.Contains("<p>Hello " & id & ",</p>", html)
+        Assert.Contains("<p>Hello " & id & " &amp; Sons,</p>", html)
         Assert.Contains("<table class=""msgtable""", html)
-        Assert.Contains(">" & id & "</td>", html)
+        Assert.Contains(">" & id & " &amp; Sons</td>", html)
         Dim text = Mails(id).Single(Function(m) m.Contains("To: <text@example.com>"))
         Assert.Contains("text/plain", text)
-        Assert.Contains("Your Name: " & id, text)
+        Assert.Contains("Your Name: " & id & " & Sons", text)
     End Sub
 
     <Fact>
@@ -110,9 +110,11 @@ Public Class PageTests
         Assert.Contains("From: <shop@example.com>", reply)
         Assert.Contains("To: <" & id & "@example.org>", reply)
         Assert.Contains("Dear " & id & "," & vbLf & "thank you, we will write to " & id & "@example.org soon.", reply)
-        Dim other = NewId()
-        Post("Html.aspx", {"Your_Name=" & other, "Email=not an address", "Send=Send"})
-        Assert.DoesNotContain(Mails(other), Function(m) m.Contains("Subject: Auto Response"))
+        For Each email In {"not an address", "one@example.org, two@example.org"}
+            Dim other = NewId()
+            Post("Html.aspx", {"Your_Name=" & other, "Email=" & email, "Send=Send"})
+            Assert.DoesNotContain(Mails(other), Function(m) m.Contains("Subject: Auto Response"))
+        Next
     End Sub
 
     <Fact>
@@ -124,7 +126,9 @@ Public Class PageTests
 
     <Fact>
     Public Sub AttachesUploadsUpToTheirLimitThenDeletesThem()
-        Dim id = NewId()
+        Dim id = NewId(), folders = Directory.CreateDirectory("/tmp/autoemail").GetDirectories().Length
+        Dim existing = "/tmp/autoemail/small" & id & ".txt"
+        File.WriteAllText(existing, "kept")
         Post("Upload.aspx", {"Your_Name=" & id, "Send=Send"},
              Tuple.Create("Small", "small" & id & ".txt", Text.Encoding.ASCII.GetBytes("small file")),
              Tuple.Create("Big", "big" & id & ".txt", New Byte(1048576) {}))
@@ -133,7 +137,9 @@ Public Class PageTests
         Assert.Contains("filename=""small" & id & ".txt""" & vbLf & "Content-Transfer-Encoding: Base64" & vbLf & vbLf &
                         Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("small file")), mail)
         Assert.DoesNotContain("filename=""big", mail)
-        Assert.Empty(Directory.GetFiles("/tmp", "*" & id & ".txt"))
+        Assert.Equal("kept", File.ReadAllText(existing))
+        Assert.Equal(folders, Directory.GetDirectories("/tmp/autoemail").Length)
+        File.Delete(existing)
     End Sub
 
     <Fact>

@@ -1,4 +1,5 @@
 <%@ Page %>
+<%@ Register TagPrefix="t" TagName="Part" Src="Part.ascx" %>
 <html><body><form runat="server">
     <asp:TextBox ID="Your_Name" runat="server" />
     <asp:RequiredFieldValidator ControlToValidate="Your_Name" ErrorMessage="Required" runat="server" />
@@ -8,6 +9,7 @@
     <asp:DropDownList ID="Size" runat="server"><asp:ListItem>Small</asp:ListItem><asp:ListItem>Large</asp:ListItem></asp:DropDownList>
     <asp:CheckBox ID="Newsletter" runat="server" />
     <textarea id="Comments" runat="server"></textarea>
+    <t:Part runat="server" />
     <asp:CheckBoxList ID="Extras" runat="server"><asp:ListItem>Tea</asp:ListItem><asp:ListItem>Cake</asp:ListItem></asp:CheckBoxList>
     <asp:RadioButtonList ID="Pick" runat="server"><asp:ListItem>Yes</asp:ListItem><asp:ListItem>No</asp:ListItem></asp:RadioButtonList>
     <asp:Button ID="Send" Text="Send" runat="server" />

@@ -1,0 +1,2 @@
+<%@ Control %>
+<asp:TextBox ID="Phone" runat="server" />
