@@ -40,7 +40,7 @@ Public Class AutoEmail
     Dim _RadioList As String = ""
     Dim _XMLFileName As String = ""
     Dim _NiceNames As String
-    Dim _ToList As String = ""
+    Dim _FieldList As String = ""
     Dim _AutoInitiate As Boolean = True
     Dim _AR_HTMLFormat As Boolean = False
     Dim _XMLOnly As Boolean = False
@@ -53,7 +53,7 @@ Public Class AutoEmail
     Dim _FileList As String = ""
     Dim _Server As String = ""
     Dim _RedirectURL As String
-    Dim _m_FieldIgnoreArray() As String
+    Dim _FieldIgnoreArray() As String
     Shared ReadOnly _XmlFileLock As New Object
 
 
@@ -443,8 +443,8 @@ Public Class AutoEmail
 
         Dim aryFieldList() As String 'Array to store all field names
         Dim iCount As Integer = 0 ' counter of the fields found
-        _ToList = Left(_ToList, Len(_ToList) - 1)
-        aryFieldList = _ToList.Split("~")
+        _FieldList = Left(_FieldList, Len(_FieldList) - 1)
+        aryFieldList = _FieldList.Split("~")
 
         Try
             If aryFieldList.GetUpperBound(0) >= 0 Then
@@ -769,9 +769,9 @@ Public Class AutoEmail
 
     Private Function GetNiceName(ByVal strName As String) As String
 
-        Dim iNamePos1 As Integer
-        Dim iNamePos2 As Integer
-        Dim iNamePos3 As Integer
+        Dim iNamePos As Integer
+        Dim iOpenParenPos As Integer
+        Dim iCloseParenPos As Integer
         Dim strTempFieldName As String = Trim(strName)
         Dim strTempFieldNameLC As String
         Dim strTempNiceNames As String = Trim(NiceNames)
@@ -783,15 +783,15 @@ Public Class AutoEmail
         If Trim(strName) <> "" Then
             Dim objMatch As Match = Regex.Match(strTempNiceNamesLC, "(?<!\w)" & Regex.Escape(strTempFieldNameLC) & "\s*\(")
             If objMatch.Success Then
-                iNamePos1 = objMatch.Index + 1
+                iNamePos = objMatch.Index + 1
             End If
 
-            If iNamePos1 > 0 Then
-                iNamePos2 = InStr(iNamePos1, strTempNiceNamesLC, "(")
-                iNamePos3 = InStr(iNamePos1, strTempNiceNamesLC, ")")
+            If iNamePos > 0 Then
+                iOpenParenPos = InStr(iNamePos, strTempNiceNamesLC, "(")
+                iCloseParenPos = InStr(iNamePos, strTempNiceNamesLC, ")")
 
-                If (((iNamePos3 - iNamePos2) - 1) > 0) And ((iNamePos2 + (iNamePos3 - iNamePos2)) - 1 < Len(strTempNiceNamesLC)) Then
-                    strTempFieldName = Mid(strTempNiceNames, iNamePos2 + 1, iNamePos3 - iNamePos2 - 1)
+                If (((iCloseParenPos - iOpenParenPos) - 1) > 0) And ((iOpenParenPos + (iCloseParenPos - iOpenParenPos)) - 1 < Len(strTempNiceNamesLC)) Then
+                    strTempFieldName = Mid(strTempNiceNames, iOpenParenPos + 1, iCloseParenPos - iOpenParenPos - 1)
                 End If
             End If
         End If
@@ -1114,14 +1114,14 @@ Public Class AutoEmail
     Private Sub CollectFormControls(ByVal objParentControl As Control)
 
         Dim objCurrentChild As Control
-        Dim strFormControls As String = "System.Web.UI.HtmlControls.HtmlInputHidden " & _
+        Dim strHtmlControls As String = "System.Web.UI.HtmlControls.HtmlInputHidden " & _
             "System.Web.UI.HtmlControls.HtmlInputCheckBox " & _
             "System.Web.UI.HtmlControls.HtmlInputRadioButton " & _
             "System.Web.UI.HtmlControls.HtmlInputText " & _
             "System.Web.UI.HtmlControls.HtmlSelect " & _
             "System.Web.UI.HtmlControls.HtmlTextArea"
 
-        Dim strFormControls2 As String = "System.Web.UI.WebControls.CheckBox " & _
+        Dim strWebControls As String = "System.Web.UI.WebControls.CheckBox " & _
             "System.Web.UI.WebControls.DropDownList " & _
             "System.Web.UI.WebControls.RadioButton " & _
             "System.Web.UI.WebControls.TextBox " & _
@@ -1135,19 +1135,19 @@ Public Class AutoEmail
                 End If
 
 
-                If InStr(strFormControls, objCurrentChild.GetType().ToString()) Or InStr(strFormControls2, objCurrentChild.GetType().ToString()) Then
+                If InStr(strHtmlControls, objCurrentChild.GetType().ToString()) Or InStr(strWebControls, objCurrentChild.GetType().ToString()) Then
                     If Not TypeOf objParentControl Is CheckBoxList Then
                         If blnUseFieldIgnoreArray Then
-                            If Array.BinarySearch(_m_FieldIgnoreArray, LCase(Trim(objCurrentChild.ID.ToString))) < 0 Then
-                                _ToList &= objCurrentChild.ID.ToString & "~"
+                            If Array.BinarySearch(_FieldIgnoreArray, LCase(Trim(objCurrentChild.ID.ToString))) < 0 Then
+                                _FieldList &= objCurrentChild.ID.ToString & "~"
                             End If
                         Else
-                            _ToList &= objCurrentChild.ID.ToString & "~"
+                            _FieldList &= objCurrentChild.ID.ToString & "~"
                         End If
                     End If
                 ElseIf Trim(objCurrentChild.GetType().ToString()) = "System.Web.UI.HtmlControls.HtmlInputFile" Then
                     If blnUseFieldIgnoreArray Then
-                        If Array.BinarySearch(_m_FieldIgnoreArray, LCase(Trim(objCurrentChild.ID.ToString))) < 0 Then
+                        If Array.BinarySearch(_FieldIgnoreArray, LCase(Trim(objCurrentChild.ID.ToString))) < 0 Then
                             _FileList &= objCurrentChild.ID.ToString & "~"
                         End If
                     Else
@@ -1393,8 +1393,8 @@ Public Class AutoEmail
 
         Dim strArray() As String
         Dim intCount As Integer
-        Dim intChkBox As Integer
-        Dim intNonChkBox As Integer
+        Dim intFirstRadio As Integer
+        Dim intCheckedRadio As Integer
         Dim strLastRadio As String = ""
 
         Try
@@ -1406,16 +1406,16 @@ Public Class AutoEmail
 
                 For intCount = 0 To strArray.GetUpperBound(0)
                     If strLastRadio <> Trim(strArray(intCount)) Then
-                        intChkBox = FindFirstRadio(strArray(intCount), intControlCount)
-                        intNonChkBox = FindCheckedRadio(strArray(intCount), intControlCount)
-                        If intChkBox >= 0 Then
-                            If intNonChkBox >= 0 Then
-                                _ControlArray(intChkBox, 0) = _ControlArray(intNonChkBox, 0)
-                                _ControlArray(intChkBox, 1) = _ControlArray(intNonChkBox, 1)
-                                _ControlArray(intChkBox, 2) = _ControlArray(intNonChkBox, 2)
-                                ClearDuplicateRadios(strArray(intCount), intChkBox)
+                        intFirstRadio = FindFirstRadio(strArray(intCount), intControlCount)
+                        intCheckedRadio = FindCheckedRadio(strArray(intCount), intControlCount)
+                        If intFirstRadio >= 0 Then
+                            If intCheckedRadio >= 0 Then
+                                _ControlArray(intFirstRadio, 0) = _ControlArray(intCheckedRadio, 0)
+                                _ControlArray(intFirstRadio, 1) = _ControlArray(intCheckedRadio, 1)
+                                _ControlArray(intFirstRadio, 2) = _ControlArray(intCheckedRadio, 2)
+                                ClearDuplicateRadios(strArray(intCount), intFirstRadio)
                             Else
-                                ClearDuplicateRadios(strArray(intCount), intChkBox)
+                                ClearDuplicateRadios(strArray(intCount), intFirstRadio)
                             End If
                         End If
                     End If
@@ -1541,9 +1541,9 @@ Public Class AutoEmail
                 If Page.IsValid Then
                     If Len(Trim(IgnoreFieldList)) > 0 Then
                         IgnoreFieldList = LCase(Replace(Trim(IgnoreFieldList), " ", "")) & ","
-                        _m_FieldIgnoreArray = IgnoreFieldList.Split(",")
-                        If _m_FieldIgnoreArray.GetUpperBound(0) > 0 Then
-                            Array.Sort(_m_FieldIgnoreArray)
+                        _FieldIgnoreArray = IgnoreFieldList.Split(",")
+                        If _FieldIgnoreArray.GetUpperBound(0) > 0 Then
+                            Array.Sort(_FieldIgnoreArray)
                             blnUseFieldIgnoreArray = True
                         End If
                     End If
