@@ -442,7 +442,6 @@ Public Class AutoEmail
     Private Function BuildControlArray() As Integer
 
         Dim aryFieldList() As String 'Array to store all field names
-        Dim iCount As Integer = 0 ' counter of the fields found
         _FieldList = Left(_FieldList, Len(_FieldList) - 1)
         aryFieldList = _FieldList.Split("~")
 
@@ -481,19 +480,16 @@ Public Class AutoEmail
                         HTMLHidden = CType(objControl, HtmlInputHidden)
                         _ControlArray(intLoop, 0) = HTMLHidden.ID.ToString
                         _ControlArray(intLoop, 1) = HTMLHidden.Value.ToString
-                        iCount += 1
 
                     ElseIf strControlType = "System.Web.UI.HtmlControls.HtmlInputText" Then
                         HTMLText = CType(objControl, HtmlInputText)
                         _ControlArray(intLoop, 0) = HTMLText.ID.ToString
                         _ControlArray(intLoop, 1) = HTMLText.Value.ToString
-                        iCount += 1
 
                     ElseIf strControlType = "System.Web.UI.HtmlControls.HtmlTextArea" Then
                         HTMLTextArea = CType(objControl, HtmlTextArea)
                         _ControlArray(intLoop, 0) = HTMLTextArea.ID.ToString
                         _ControlArray(intLoop, 1) = HTMLTextArea.Value.ToString
-                        iCount += 1
 
                     ElseIf strControlType = "System.Web.UI.HtmlControls.HtmlInputCheckBox" Then
                         HTMLChkBox = CType(objControl, HtmlInputCheckBox)
@@ -504,7 +500,6 @@ Public Class AutoEmail
                             _ControlArray(intLoop, 0) = HTMLChkBox.ID.ToString
                             _ControlArray(intLoop, 1) = ""
                         End If
-                        iCount += 1
 
                     ElseIf strControlType = "System.Web.UI.HtmlControls.HtmlInputRadioButton" Then
                         HTMLRadio = CType(objControl, HtmlInputRadioButton)
@@ -512,25 +507,21 @@ Public Class AutoEmail
                         _ControlArray(intLoop, 1) = HTMLRadio.Checked.ToString
                         _ControlArray(intLoop, 2) = HTMLRadio.Name.ToString
                         _RadioList = _RadioList & HTMLRadio.Name.ToString & ","
-                        iCount += 1
 
                     ElseIf strControlType = "System.Web.UI.HtmlControls.HtmlSelect" Then
                         HTMLSelect = CType(objControl, HtmlSelect)
                         _ControlArray(intLoop, 0) = HTMLSelect.ID.ToString
                         _ControlArray(intLoop, 1) = HTMLSelect.Value.ToString
-                        iCount += 1
 
                     ElseIf strControlType = "System.Web.UI.WebControls.CheckBox" Then
                         chkBox = CType(objControl, CheckBox)
                         _ControlArray(intLoop, 0) = chkBox.ID.ToString
                         _ControlArray(intLoop, 1) = chkBox.Checked.ToString
-                        iCount += 1
 
                     ElseIf strControlType = "System.Web.UI.WebControls.DropDownList" Then
                         DDL = CType(objControl, DropDownList)
                         _ControlArray(intLoop, 0) = DDL.ID.ToString
                         _ControlArray(intLoop, 1) = DDL.SelectedValue
-                        iCount += 1
 
                     ElseIf strControlType = "System.Web.UI.WebControls.RadioButton" Then
                         radioButton = CType(objControl, RadioButton)
@@ -538,19 +529,16 @@ Public Class AutoEmail
                         _ControlArray(intLoop, 1) = radioButton.Checked.ToString
                         _ControlArray(intLoop, 2) = radioButton.GroupName.ToString
                         _RadioList = _RadioList & radioButton.GroupName.ToString & ","
-                        iCount += 1
 
                     ElseIf strControlType = "System.Web.UI.WebControls.TextBox" Then
                         text = CType(objControl, TextBox)
                         _ControlArray(intLoop, 0) = text.ID.ToString
                         _ControlArray(intLoop, 1) = text.Text.ToString
-                        iCount += 1
 
                     ElseIf strControlType = "System.Web.UI.WebControls.CheckBoxList" Then
                         chkBoxList = CType(objControl, CheckBoxList)
                         _ControlArray(intLoop, 0) = chkBoxList.ID.ToString
                         _ControlArray(intLoop, 1) = GetCheckBoxListValues(chkBoxList)
-                        iCount += 1
 
                     ElseIf strControlType = "System.Web.UI.WebControls.RadioButtonList" Then
                         radioButtonList = CType(objControl, RadioButtonList)
@@ -560,7 +548,6 @@ Public Class AutoEmail
                         Else
                             _ControlArray(intLoop, 1) = "Not selected"
                         End If
-                        iCount += 1
 
 
                     End If
@@ -687,9 +674,7 @@ Public Class AutoEmail
         Dim strFile As String = ""
 
         Try
-            Dim strCacheName As String = strFileName
-
-            If IsNothing(_Context.Cache.Item(strCacheName)) Then
+            If IsNothing(_Context.Cache.Item(strFileName)) Then
                 Dim fs As New FileStream(strFileName, FileMode.Open, FileAccess.Read)
                 Dim sr As New StreamReader(fs)
                 strFile = sr.ReadToEnd()
@@ -697,9 +682,9 @@ Public Class AutoEmail
                 fs.Close()
 
                 Dim cacheDep As New System.Web.Caching.CacheDependency(strFileName)
-                _Context.Cache.Insert(strCacheName, strFile, cacheDep)
+                _Context.Cache.Insert(strFileName, strFile, cacheDep)
             Else
-                strFile = _Context.Cache.Item(strCacheName)
+                strFile = _Context.Cache.Item(strFileName)
             End If
 
         Catch ex As Exception
@@ -802,7 +787,6 @@ Public Class AutoEmail
 
     Private Function GetCheckBoxListValues(ByVal objCBL As CheckBoxList) As String
 
-        Dim strTemp As String
         Dim iCount As Integer
         Dim intCBLItems As Integer = 0
         Dim strListData As String = ""
@@ -821,13 +805,11 @@ Public Class AutoEmail
                 strListData = "No items selected"
             End If
 
-            strTemp = strListData
-
         Catch ex As Exception
 
         End Try
 
-        Return strTemp
+        Return strListData
 
     End Function
 
