@@ -9,8 +9,8 @@ Imports System.Web
 
 <LicenseProvider(GetType(Xheo.Licensing.ExtendedLicenseProvider)), _
 DefaultProperty("HTMLFormat"), _
-Designer(GetType(AE_DClass)), _
-System.Drawing.ToolboxBitmap(GetType(AE_DClass), "AutoEmail.bmp"), _
+Designer(GetType(AutoEmailDesigner)), _
+System.Drawing.ToolboxBitmap(GetType(AutoEmailDesigner), "AutoEmail.bmp"), _
 ToolboxData("<{0}:AutoEmail runat=server></{0}:AutoEmail>")> _
 Public Class AutoEmail
     Inherits System.Web.UI.WebControls.WebControl
@@ -1649,7 +1649,7 @@ End Class
 
 #Region " Code for Designer for AutoEmail.NET control "
 
-Public Class AE_DClass
+Public Class AutoEmailDesigner
     Inherits System.Web.UI.Design.ControlDesigner
 
 End Class

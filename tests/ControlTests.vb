@@ -14,7 +14,7 @@ Public Class ControlTests
         Dim text As New StringWriter()
         control.RenderControl(New HtmlTextWriter(text))
         Assert.Equal("[ASP.NET Auto Email 2.0]", text.ToString())
-        Assert.StartsWith(GetType(AE_DClass).FullName & ",", CType(TypeDescriptor.GetAttributes(control)(GetType(DesignerAttribute)), DesignerAttribute).DesignerTypeName)
+        Assert.StartsWith(GetType(AutoEmailDesigner).FullName & ",", CType(TypeDescriptor.GetAttributes(control)(GetType(DesignerAttribute)), DesignerAttribute).DesignerTypeName)
         Assert.NotNull(GetType(AutoEmail).Assembly.GetManifestResourceStream("TaldeLio.AutoEmail.AutoEmail.bmp"))
     End Sub
 
